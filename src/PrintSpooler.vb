@@ -12,6 +12,7 @@ Public NotInheritable Class PrintSpooler
     Public Const EventsId As String = "BA52AE30-2007-4957-9C66-8006B761600D"
 #End Region
 
+    Private Shared myPrintJobQueue As New Queue
     Private myPrintSpoolerIsStopped As Boolean = False
     Private myActivePrintJob As PrintJob
     ''' <summary>
