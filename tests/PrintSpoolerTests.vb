@@ -225,7 +225,8 @@ Public Class PrintSpoolerTests
         Dim aJob As EFASTPrint2007 = NewJob(ePrintJobType.InValidPrintJobType)
 
         Queue(aJob, False)
-        Threading.Thread.Sleep(300)
+        ' Long enough for the spooler to have taken the job: it looks every 200 ms.
+        Threading.Thread.Sleep(500)
         mySpooler.TerminateThePrintSpooler = True
         Assert.False(mySpooler.TheThread.Join(300))
         aJob.ThePrintJobIsReleased = True
