@@ -65,8 +65,8 @@ Public Class Page
     End Property
 
     ''' <summary>
-    ''' Fields are read from the dataset only on the first call. Later calls return the cached
-    ''' collection and ignore aDS.
+    ''' Fields are read from the dataset only on the first call that loads them. Later calls return
+    ''' the cached collection and ignore aDS.
     ''' </summary>
     Public ReadOnly Property Fields(ByVal aDS As DataSet) As Fields
         Get
@@ -267,8 +267,11 @@ Public Class Page
             Next
             Return True
         Catch ex As Exception
-            ' A null or mistyped cell in any column ends up here. Fields added before that row
-            ' stay in the collection, and the error is traced and rethrown.
+            ' A missing dataset or a null or mistyped cell in any column ends up here. The fields
+            ' added before that row are dropped and the page is not loaded, so the next access to
+            ' Fields loads it again. The error is traced and rethrown.
+            _Fields.Clear()
+            _blnLoaded = False
             If DoTrace(TraceLevel.Error) Then
                 Dim myST As New StackTrace(True)
                 Dim myFR As StackFrame

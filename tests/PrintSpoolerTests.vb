@@ -240,7 +240,13 @@ Public Class PrintSpoolerTests
         Dim aFields As Fields = aJob.Pages.Add(1, 2, 1).Fields(aJob.TheEFAST_DS)
 
         Assert.Equal(New String() {"Income", "Signature"}, aFields.Select(Function(f) f.Name))
-        Assert.Equal("2007", aJob.Pages.Add(1, 1, 1).Fields(aJob.TheEFAST_DS)("TaxYear").Value)
+        ' A load that fails on a mistyped cell, TaxYear's Length, keeps no field, and the next
+        ' access loads the page again.
+        Dim aPage As Page = aJob.Pages.Add(1, 1, 1)
+        Dim aBrokenDS = aJob.TheEFAST_DS.Copy
+        aBrokenDS.Tables("tblFields").Rows(2)("Length") = "x"
+        Assert.ThrowsAny(Of Exception)(Function() aPage.Fields(aBrokenDS))
+        Assert.Equal("2007", aPage.Fields(aJob.TheEFAST_DS)("TaxYear").Value)
     End Sub
 
     <Fact>
