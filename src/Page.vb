@@ -77,13 +77,9 @@ Public Class Page
                 ' exception leaves this getter.
                 If aDS Is Nothing Then
                     If DoTrace(TraceLevel.Error) Then
-                        Dim myST As New StackTrace(True)
-                        Dim myFR As StackFrame
-
                         ' Frame 0 is the current method, so the trace names the getter that hit
                         ' the problem.
-                        myFR = myST.GetFrame(0)
-                        TracePrintCom("DA trace error: DS is nothing", TraceLevel.Error, myFR.GetMethod.Name)
+                        TracePrintCom("DA trace error: DS is nothing", TraceLevel.Error, New StackTrace(True).GetFrame(0).GetMethod.Name)
                     End If
 
                 End If
@@ -95,11 +91,7 @@ Public Class Page
                     Parent.RaiseMessage(CONST_ERROR_10015)
                     Parent.RaiseProcessStatusEvent(Parent.ThePrintJobNumber, Parent.ThePrintJobName, CONST_ERROR_10015(1), Now.ToString, EFASTPrint2007.ePrintJobOutcome.UnabletoLoadFieldsClass)
                     If DoTrace(TraceLevel.Error) Then
-                        Dim myST As New StackTrace(True)
-                        Dim myFR As StackFrame
-
-                        myFR = myST.GetFrame(0)
-                        TracePrintCom("Unable to load fields.", TraceLevel.Error, myFR.GetMethod.Name)
+                        TracePrintCom("Unable to load fields.", TraceLevel.Error, New StackTrace(True).GetFrame(0).GetMethod.Name)
                     End If
 
                 End If
@@ -190,11 +182,7 @@ Public Class Page
             Catch ex As Exception
                 Parent.RaiseProcessStatusEvent(Parent.ThePrintJobNumber, Parent.ThePrintJobName, "Parent of Fields class is not of type EFASTPrint2007", Now.ToString, EFASTPrint2007.ePrintJobOutcome.InValidParentForFieldsClass)
                 If DoTrace(TraceLevel.Error) Then
-                    Dim myST As New StackTrace(True)
-                    Dim myFR As StackFrame
-
-                    myFR = myST.GetFrame(0)
-                    TracePrintCom("Unable to get parent of the page.", TraceLevel.Error, myFR.GetMethod.Name)
+                    TracePrintCom("Unable to get parent of the page.", TraceLevel.Error, New StackTrace(True).GetFrame(0).GetMethod.Name)
                 End If
             End Try
         End Set
@@ -227,11 +215,7 @@ Public Class Page
         Try
             If aDS Is Nothing Then
                 If DoTrace(TraceLevel.Error) Then
-                    Dim myST As New StackTrace(True)
-                    Dim myFR As StackFrame
-
-                    myFR = myST.GetFrame(0)
-                    TracePrintCom("DA trace error: DS is nothing", TraceLevel.Error, myFR.GetMethod.Name)
+                    TracePrintCom("DA trace error: DS is nothing", TraceLevel.Error, New StackTrace(True).GetFrame(0).GetMethod.Name)
                 End If
 
             End If
@@ -273,11 +257,7 @@ Public Class Page
             _Fields.Clear()
             _blnLoaded = False
             If DoTrace(TraceLevel.Error) Then
-                Dim myST As New StackTrace(True)
-                Dim myFR As StackFrame
-
-                myFR = myST.GetFrame(0)
-                TracePrintCom("Unable to load fields: " & ex.Message, TraceLevel.Error, myFR.GetMethod.Name)
+                TracePrintCom("Unable to load fields: " & ex.Message, TraceLevel.Error, New StackTrace(True).GetFrame(0).GetMethod.Name)
             End If
             Throw ex
 
