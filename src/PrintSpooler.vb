@@ -47,10 +47,7 @@ Public NotInheritable Class PrintSpooler
     ''' are handled in the order they were added.
     ''' </summary>
     Public Shared Function AddPrintJobToSpooler(ByVal anEFASTPrint2007 As EFASTPrint2007, ByVal CompressImage As Boolean) As Integer
-        Dim aPrintJob As PrintJob
-
-        aPrintJob = New PrintJob(anEFASTPrint2007, CompressImage)
-        AddPrintJob(aPrintJob)
+        AddPrintJob(New PrintJob(anEFASTPrint2007, CompressImage))
 
         Return anEFASTPrint2007.ThePrintJobNumber
     End Function
